@@ -97,6 +97,7 @@ Public Class StReports
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyStockCard", objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMaterialStandardCost_For_Stock", objCnn)
 
+        returnStr = str
         StockCardReport = returnStr
 
     End Function
