@@ -238,8 +238,8 @@ Public Class StReports
         StartGenDateTime = DateTimeUtil.CurrentDateTime
         objDB.sqlExecute("DROP TABLE IF EXISTS DocTypeGroup_" & SelMonth.ToString & "_" & SelYear.ToString, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DocTypeGroupValue_" & SelMonth.ToString & "_" & SelYear.ToString, objCnn)
-        objDB.sqlExecute("create table DocTypeGroup_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID int PRIMARY KEY, GroupHeader varchar(50), GroupName varchar(100), GroupProperty smallint, ActualCost tinyint, Ordering smallint) TYPE=InnoDB", objCnn)
-        objDB.sqlExecute("create table DocTypeGroupValue_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID int , DocumentTypeID int, PRIMARY KEY(DocumentTypeGroupID,DocumentTypeID)) TYPE=InnoDB", objCnn)
+        objDB.sqlExecute("create table DocTypeGroup_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID int PRIMARY KEY, GroupHeader varchar(50), GroupName varchar(100), GroupProperty smallint, ActualCost tinyint, Ordering smallint) ENGINE=InnoDB", objCnn)
+        objDB.sqlExecute("create table DocTypeGroupValue_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID int , DocumentTypeID int, PRIMARY KEY(DocumentTypeGroupID,DocumentTypeID)) ENGINE=InnoDB", objCnn)
         objDB.sqlExecute("insert into DocTypeGroup_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID,GroupHeader,GroupName,GroupProperty,ActualCost,Ordering) " & _
                           " select DocumentTypeGroupID,GroupHeader,GroupName,GroupProperty,ActualCost,Ordering from DocumentTypeGroup ", objCnn)
         objDB.sqlExecute("insert into DocTypeGroupValue_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID,DocumentTypeID) " & _
@@ -313,7 +313,7 @@ Public Class StReports
                         " group by a.ProductLevelID,pl.ProductLevelName, gp.GroupingID, gp.SubGroupingID, gp.GroupingName)"
 
         objDB.sqlExecute("DROP TABLE IF EXISTS ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString, objCnn)
-        objDB.sqlExecute("create table ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " (ShopID int , ShopName varchar(100), DocumentTypeGroupID int, GroupName varchar(100), GroupProperty smallint, GroupingID int, SubGroupingID int, GroupingName varchar(100), TotalPrice decimal(18,4)) TYPE=InnoDB", objCnn)
+        objDB.sqlExecute("create table ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " (ShopID int , ShopName varchar(100), DocumentTypeGroupID int, GroupName varchar(100), GroupProperty smallint, GroupingID int, SubGroupingID int, GroupingName varchar(100), TotalPrice decimal(18,4)) ENGINE=InnoDB", objCnn)
         objDB.sqlExecute("alter table ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " add index `Index1` (`ShopID`, `GroupProperty`, `SubGroupingID`);", objCnn)
         objDB.sqlExecute("alter table ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " add index `Index2` (`ShopID`, `DocumentTypeGroupID`, `GroupProperty`, `SubGroupingID`);", objCnn)
         objDB.sqlExecute("insert into ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " " & complexSqlStr, objCnn)
@@ -371,8 +371,8 @@ Public Class StReports
         StartGenDateTime = DateTimeUtil.CurrentDateTime
         objDB.sqlExecute("DROP TABLE IF EXISTS DocTypeGroup_" & SelMonth.ToString & "_" & SelYear.ToString, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DocTypeGroupValue_" & SelMonth.ToString & "_" & SelYear.ToString, objCnn)
-        objDB.sqlExecute("create table DocTypeGroup_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID int PRIMARY KEY, GroupHeader varchar(50), GroupName varchar(100), GroupProperty smallint, ActualCost tinyint, Ordering smallint) TYPE=InnoDB", objCnn)
-        objDB.sqlExecute("create table DocTypeGroupValue_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID int , DocumentTypeID int, PRIMARY KEY(DocumentTypeGroupID,DocumentTypeID)) TYPE=InnoDB", objCnn)
+        objDB.sqlExecute("create table DocTypeGroup_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID int PRIMARY KEY, GroupHeader varchar(50), GroupName varchar(100), GroupProperty smallint, ActualCost tinyint, Ordering smallint) ENGINE=InnoDB", objCnn)
+        objDB.sqlExecute("create table DocTypeGroupValue_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID int , DocumentTypeID int, PRIMARY KEY(DocumentTypeGroupID,DocumentTypeID)) ENGINE=InnoDB", objCnn)
         objDB.sqlExecute("insert into DocTypeGroup_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID,GroupHeader,GroupName,GroupProperty,ActualCost,Ordering) " & _
                           " select DocumentTypeGroupID,GroupHeader,GroupName,GroupProperty,ActualCost,Ordering from DocumentTypeGroup", objCnn)
         objDB.sqlExecute("insert into DocTypeGroupValue_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID,DocumentTypeID) " & _
@@ -414,7 +414,7 @@ Public Class StReports
                         " group by a.ProductLevelID,pl.ProductLevelName, c.DocumentTypeGroupID, c.GroupName, c.GroupProperty, gp.GroupingID, gp.SubGroupingID, gp.GroupingName  order by a.ProductLevelID,gp.GroupingID,c.GroupProperty"
 
         objDB.sqlExecute("DROP TABLE IF EXISTS ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString, objCnn)
-        objDB.sqlExecute("create table ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " (ShopID int , ShopName varchar(100), DocumentTypeGroupID int, GroupName varchar(100), GroupProperty smallint, GroupingID int, SubGroupingID int, GroupingName varchar(100), TotalPrice decimal(18,4)) TYPE=InnoDB", objCnn)
+        objDB.sqlExecute("create table ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " (ShopID int , ShopName varchar(100), DocumentTypeGroupID int, GroupName varchar(100), GroupProperty smallint, GroupingID int, SubGroupingID int, GroupingName varchar(100), TotalPrice decimal(18,4)) ENGINE=InnoDB", objCnn)
         objDB.sqlExecute("alter table ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " add index `Index1` (`ShopID`, `GroupProperty`, `SubGroupingID`);", objCnn)
         objDB.sqlExecute("alter table ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " add index `Index2` (`ShopID`, `DocumentTypeGroupID`, `GroupProperty`, `SubGroupingID`);", objCnn)
         objDB.sqlExecute("insert into ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " " & complexSqlStr, objCnn)

@@ -121,4 +121,27 @@ Public Class StReportsTests
         Assert.Equal({120D, 20D, 70D, 10D, 5D}, columns.Select(Function(c) CDec(rows(1)(c))))
         db.sqlExecute("drop table StdCostTest", cnn)
     End Sub
+
+    ' ShopID/DocumentTypeGroupID/SubGroupingID -> TotalPrice of ReportBranchCostTable_11_2026, and the HistoryGenData rows.
+    Private Function BranchCost() As Dictionary(Of String, Decimal)
+        Assert.Equal("BranchCostData 11 2026", String.Join("|", db.List("select * from HistoryGenData", cnn).AsEnumerable().Select(Function(r) $"{r("GenDataName")} {r("GenMonth")} {r("GenYear")}")))
+        Return db.List("select * from ReportBranchCostTable_11_2026", cnn).AsEnumerable().ToDictionary(Function(r) $"{r("ShopID")}/{r("DocumentTypeGroupID")}/{r("SubGroupingID")}", Function(r) CDec(r("TotalPrice")))
+    End Function
+
+    <Fact>
+    Public Sub GenBranchCostDataValuesEveryLevelsGroupsAtStandardCost()
+        reports.GenBranchCostData(0, 0, 11, 2026, cnn)
+        Dim cost = BranchCost()
+        ' Beginning at October's cost; receipt, usage, transfers (FromInvID 1: group 2, else 8888) and closing stock at November's.
+        Assert.Equal({100D, 450D, -240D, 60D, 30D, 450D, 60D, 60D}, {"1/9999/11", "1/1/11", "1/3/11", "1/2/11", "1/8888/11", "1/7777/11", "1/7777/12", "2/1/12"}.Select(Function(k) cost(k)))
+        Assert.Equal("คงเหลือวัตถุดิบ", db.List("select GroupName from ReportBranchCostTable_11_2026 where DocumentTypeGroupID=7777", cnn).Rows(0)(0).ToString)
+    End Sub
+
+    <Fact>
+    Public Sub GenBranchCostDataOldValuesActualCostGroupsAtNetPrice()
+        reports.GenBranchCostDataOld(0, 1, 11, 2026, cnn)
+        Dim cost = BranchCost()
+        Assert.Equal({500D, 100D, 50D, 90D, -240D}, {"1/1/11", "1/9999/11", "1/9999/12", "1/2/11", "1/3/11"}.Select(Function(k) cost(k)))
+        Assert.False(cost.ContainsKey("2/1/12"))
+    End Sub
 End Class
