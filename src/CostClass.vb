@@ -3,15 +3,15 @@ Imports POSMySQL.POSControl
 
 Namespace Global.CostingClass.pRoMiSeCosting
     Public Class CostClass
-        ' Drops and fills table TableName with one row for every material: the month's standard cost sums
-        ' over the approved documents of product level ShopID (every level when ShopID is 0).
+        ' Drops and fills TableName, a temporary table of this connection, with one row for every material:
+        ' the month's standard cost sums over the approved documents of product level ShopID (every level when ShopID is 0).
         ' TotalPrice/TotalAmount: types with CalculateStandardProfitLoss=1; RecTotal...: the same without the
         ' beginning documents (type 10); BeginningPricePerUnit: the beginning documents' price per small unit.
         Sub MaterialStdCost(ByVal TableName As String, ByVal Month As Integer, ByVal Year As Integer, ByVal ShopID As Integer, ByVal objCnn As MySqlConnection)
             Dim objDB As New CDBUtil
             Dim BeginDate As New DateTime(Year, Month, 1)
             objDB.sqlExecute("DROP TABLE IF EXISTS " & TableName, objCnn)
-            objDB.sqlExecute("create table " & TableName & " (MaterialID int PRIMARY KEY, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), RecTotalPrice decimal(18,4), RecTotalAmount decimal(18,4))", objCnn)
+            objDB.sqlExecute("create temporary table " & TableName & " (MaterialID int PRIMARY KEY, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), RecTotalPrice decimal(18,4), RecTotalAmount decimal(18,4))", objCnn)
             objDB.sqlExecute("insert into " & TableName & " select m.MaterialID, COALESCE(s.TotalPrice,0), COALESCE(s.TotalAmount,0)," &
                              " IF(s.BeginAmount<>0, s.BeginPrice/s.BeginAmount, 0), COALESCE(s.RecTotalPrice,0), COALESCE(s.RecTotalAmount,0)" &
                              " from Materials m left outer join (select b.ProductID," &

@@ -10,14 +10,29 @@ Public Class StReports
     Dim CostInfo As New CostClass
     Dim getInfo As New CCategory
 
+    ' A caller's list such as 1,3 or 'G1','G2' as parameters @Name0,@Name1,... added to params.
+    Private Function ListParams(ByVal Name As String, ByVal Values As String, ByVal params As List(Of MySqlParameter)) As String
+        Dim items() As MySqlParameter = Values.Split(","c).Select(Function(v, i) New MySqlParameter("@" & Name & i, Trim(v).Trim("'"c))).ToArray()
+        params.AddRange(items)
+        ListParams = String.Join(",", items.Select(Function(p) p.ParameterName))
+    End Function
+
+    ' A caller's order: column names, each with ASC or DESC or not, split by commas, and no other SQL.
+    Private Const OrderColumns As String = "[\w.]+(\s+(asc|desc))?(\s*,\s*[\w.]+(\s+(asc|desc))?)*"
+    Private Function OrderText(ByVal Text As String, ByVal Pattern As String) As String
+        If Not Regex.IsMatch(Text, "^\s*" & Pattern & "\s*$", RegexOptions.IgnoreCase) Then Throw New ArgumentException("Not a list of columns to order by: " & Text)
+        OrderText = Text
+    End Function
+
     Function ReportProductList(ByVal ListID As String, ByVal objCnn As MySqlConnection) As DataTable
         Dim sqlstr As String = ""
         Dim tbl As DataTable
+        Dim params As New List(Of MySqlParameter)
 
         If Trim(ListID) <> "" Then
-            sqlstr = sqlstr & " AND ListID IN (" & ListID & ")"
+            sqlstr = sqlstr & " AND ListID IN (" & ListParams("ListID", ListID, params) & ")"
         End If
-        tbl = objDB.List("select * from Report_Product_List where 0=0 " & sqlstr & " order by Ordering", objCnn)
+        tbl = objDB.List("select * from Report_Product_List where 0=0 " & sqlstr & " order by Ordering", objCnn, params.ToArray())
 
         ReportProductList = tbl
     End Function
@@ -34,12 +49,13 @@ Public Class StReports
         Dim GetMaterialSQLStr As String
         Dim GetMaterialJoinStr As String
         Dim SearchStr As String = ""
+        Dim params As New List(Of MySqlParameter)
 
         If Trim(GroupCode) <> "" Then
-            SearchStr = SearchStr & " AND mg.MaterialGroupCode IN (" & GroupCode & ")"
+            SearchStr = SearchStr & " AND mg.MaterialGroupCode IN (" & ListParams("GroupCode", GroupCode, params) & ")"
         End If
         If Trim(DeptCode) <> "" Then
-            SearchStr = SearchStr & " AND md.MaterialDeptCode IN (" & DeptCode & ")"
+            SearchStr = SearchStr & " AND md.MaterialDeptCode IN (" & ListParams("DeptCode", DeptCode, params) & ")"
         End If
 
         If SelMonth = 12 Then
@@ -67,7 +83,7 @@ Public Class StReports
 
         str = "<br>" & DateTimeUtil.CurrentDateTime
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyStockCard", objCnn)
-        objDB.sqlExecute("create table DummyStockCard (Ordering int, DocumentTypeGroupID int, GroupHeader varchar(50), MaterialID int, NetSmallAmount decimal(18,4),TotalAmount decimal(18,4), ProductNetPrice decimal(18,4), CalculateStandardProfitLoss int)", objCnn)
+        objDB.sqlExecute("create temporary table DummyStockCard (Ordering int, DocumentTypeGroupID int, GroupHeader varchar(50), MaterialID int, NetSmallAmount decimal(18,4),TotalAmount decimal(18,4), ProductNetPrice decimal(18,4), CalculateStandardProfitLoss int)", objCnn)
         objDB.sqlExecute("insert into DummyStockCard " & complexSqlStr, objCnn)
         objDB.sqlExecute("ALTER TABLE dummystockcard ADD INDEX OrderingIndex (Ordering,MaterialID);", objCnn)
         objDB.sqlExecute("ALTER TABLE dummystockcard ADD INDEX GroupMaterialIndex (DocumentTypeGroupID,MaterialID);", objCnn)
@@ -90,8 +106,8 @@ Public Class StReports
             GetMaterialJoinStr = GetMaterialJoinStr & " left outer join DummyStockCard b" & GroupDataL.Rows(i)("DocumentTypeGroupID").ToString & " on a.MaterialID=b" & GroupDataL.Rows(i)("DocumentTypeGroupID").ToString & ".MaterialID AND b" & GroupDataL.Rows(i)("DocumentTypeGroupID").ToString & ".DocumentTypeGroupID=" & GroupDataL.Rows(i)("DocumentTypeGroupID").ToString
         Next
 
-        sqlstr = "select " & GetMaterialSQLStr & " from Materials a left outer join MaterialDept md ON a.MaterialDeptID=md.MaterialDeptID left outer join MaterialGroup mg ON md.MaterialGroupID=mg.MaterialGroupID " & GetMaterialJoinStr & " where a.deleted=0 " & SearchStr & " order by " & OrderParam
-        GetData = objDB.List(sqlstr, objCnn)
+        sqlstr = "select " & GetMaterialSQLStr & " from Materials a left outer join MaterialDept md ON a.MaterialDeptID=md.MaterialDeptID left outer join MaterialGroup mg ON md.MaterialGroupID=mg.MaterialGroupID " & GetMaterialJoinStr & " where a.deleted=0 " & SearchStr & " order by " & OrderText(OrderParam, OrderColumns)
+        GetData = objDB.List(sqlstr, objCnn, params.ToArray())
 
         str = str & "<br>" & DateTimeUtil.CurrentDateTime
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyStockCard", objCnn)
@@ -113,6 +129,7 @@ Public Class StReports
         Dim getProductLevel As DataTable = New DataTable()
         Dim cProductLevelID As Integer
         Dim selQuantity As String
+        Dim params As New List(Of MySqlParameter)
 
         If SelMonth = 12 Then
             SearchMonth = SelMonth
@@ -139,7 +156,7 @@ Public Class StReports
                       " where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and" & _
                       " a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documentstatus=2 and (a.documentdate >= " & BeginDate & " AND a.documentdate < " & EndDate & ") and a.productlevelid=" & cProductLevelID.ToString & " group by b.ProductID, b.ProductUnit"
         objDB.sqlExecute("Drop Table If Exists DummyMaterialStandardCost_For_GroupType ", objCnn)
-        objDB.sqlExecute("create table if not exists DummyMaterialStandardCost_For_GroupType (MaterialID int, UnitSmallID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), PRIMARY KEY (MaterialID,UnitSmallID))", objCnn)
+        objDB.sqlExecute("create temporary table if not exists DummyMaterialStandardCost_For_GroupType (MaterialID int, UnitSmallID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), PRIMARY KEY (MaterialID,UnitSmallID))", objCnn)
         objDB.sqlExecute("insert into DummyMaterialStandardCost_For_GroupType " & selQuantity, objCnn)
 
         If ProductLevelID > 0 And IsNumeric(ProductLevelID) Then
@@ -165,10 +182,10 @@ Public Class StReports
         End If
 
         If Trim(GroupCode) <> "" Then
-            SearchStr = SearchStr & " AND mg.MaterialGroupCode IN (" & GroupCode & ")"
+            SearchStr = SearchStr & " AND mg.MaterialGroupCode IN (" & ListParams("GroupCode", GroupCode, params) & ")"
         End If
         If Trim(DeptCode) <> "" Then
-            SearchStr = SearchStr & " AND md.MaterialDeptCode IN (" & DeptCode & ")"
+            SearchStr = SearchStr & " AND md.MaterialDeptCode IN (" & ListParams("DeptCode", DeptCode, params) & ")"
         End If
 
         sqlstr = "select CONCAT(s.StaffFirstName,' ',s.StaffLastName) AS ApproveStaff,CONCAT(s1.StaffFirstName,' ',s1.StaffLastName) AS InputStaff,a.DocumentTypeName,a.DocumentTypeID,b.DocumentDate,b.DocumentMonth,b.DocumentYear,b.DocumentNumber, b.DocumentID,b.ShopID,b.ProductLevelID,b.VendorID,b.VendorGroupID,b.VendorShopID,v.VendorName,SUM(IF(g.ActualCost=0,(c.UnitSmallAmount*std.TotalPrice*dt.MovementInStock)/std.TotalAmount,c.ProductNetPrice*dt.MovementInStock)) AS TotalDocPrice" & _
@@ -177,7 +194,7 @@ Public Class StReports
                 " left outer join materials m ON c.ProductID=m.MaterialID" & _
                 " left outer join MaterialDept md ON m.MaterialDeptID=md.MaterialDeptID" & _
                 " left outer join MaterialGroup mg ON md.MaterialGroupID=mg.MaterialGroupID" & _
-                " left outer join DummyMaterialStandardCost_For_GroupType std ON c.ProductID=std.MaterialID" & _
+                " left outer join DummyMaterialStandardCost_For_GroupType std ON c.ProductID=std.MaterialID AND c.ProductUnit=std.UnitSmallID" & _
                 " left outer join UnitSmall d ON c.ProductUnit=d.UnitSmallID" & _
                 " left outer join Vendors v ON b.VendorID=v.VendorID AND b.VendorGroupID=v.VendorGroupID AND b.VendorShopID=v.ShopID" & _
                 " left outer join Staffs s ON b.ApproveBy=s.StaffID" & _
@@ -186,9 +203,9 @@ Public Class StReports
                 " left outer join DocumentTypeGroup g ON dg.DocumentTypeGroupID=g.DocumentTypeGroupID" & _
                 " left outer join DocumentType dt ON a.DocumentTypeID=dt.DocumentTypeID and a.ShopID=dt.ShopID and dt.LangID=1" & _
                 " where b.DocumentStatus=2 AND b.DocumentDate >= " & BeginDate & " AND b.DocumentDate < " & EndDate & SearchStr & _
-                " group by a.DocumentTypeID,b.DocumentDate,b.DocumentMonth,b.DocumentYear,b.DocumentNumber, b.DocumentID,b.ShopID,b.ProductLevelID,b.VendorID,b.VendorGroupID,b.VendorShopID,v.VendorName " & OrderByString
+                " group by a.DocumentTypeID,b.DocumentDate,b.DocumentMonth,b.DocumentYear,b.DocumentNumber, b.DocumentID,b.ShopID,b.ProductLevelID,b.VendorID,b.VendorGroupID,b.VendorShopID,v.VendorName " & OrderText(OrderByString, "(order\s+by\s+" & OrderColumns & ")?")
 
-        returnTable = objDB.List(sqlstr, objCnn)
+        returnTable = objDB.List(sqlstr, objCnn, params.ToArray())
         objDB.sqlExecute("Drop Table If Exists DummyMaterialStandardCost_For_GroupType ", objCnn)
 
         MaterialTypeGroupDocument = returnTable
@@ -395,7 +412,7 @@ Public Class StReports
 
         str = str & "<br>" & DateTimeUtil.CurrentDateTime
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyBranchItemCost", objCnn)
-        objDB.sqlExecute("create table if not exists DummyBranchItemCost (MaterialID int, ShopID int, ReceivePrice decimal(18,4), ReceiveQty decimal(18,4), PRIMARY KEY (MaterialID,ShopID))", objCnn)
+        objDB.sqlExecute("create temporary table if not exists DummyBranchItemCost (MaterialID int, ShopID int, ReceivePrice decimal(18,4), ReceiveQty decimal(18,4), PRIMARY KEY (MaterialID,ShopID))", objCnn)
         tmpSqlStr = "select b.ProductID As MaterialID,a.ProductLevelID AS ShopID, sum(c.MovementInStock*b.ProductNetPrice) as totalPrice," & _
                     "sum(c.MovementInStock*b.UnitSmallAmount) as totalAmount from document a, docdetail b, documenttype c " & _
                     "where a.DocumentID=b.DocumentID and a.ShopID=b.ShopID  and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid" & _

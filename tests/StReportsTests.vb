@@ -89,15 +89,17 @@ Public Class StReportsTests
         Assert.Equal(10D, CDec(data.Rows(1)("NetSmallAmount0")))
         Assert.True(IsDBNull(data.Rows(1)("NetSmallAmount1")))
 
-        reports.StockCardReport("'G2'", "", data, groups, groupsL, 1, 11, 2026, "a.MaterialCode", cnn)
+        db.sqlExecute("update MaterialGroup set MaterialGroupCode='Kid''s' where MaterialGroupID=2", cnn) ' a code is a value, not SQL
+        reports.StockCardReport("'Kid's'", "", data, groups, groupsL, 1, 11, 2026, "a.MaterialCode", cnn)
         Assert.Equal({"M02", "M03"}, data.AsEnumerable().Select(Function(r) r("MaterialCode").ToString))
     End Sub
 
     <Fact>
     Public Sub MaterialTypeGroupDocumentPricesAGroupsDocuments()
+        Row("DocDetail", 2, 1, 1, 2, 50, 100) ' material 1 also received in unit 2, at 2 a unit: its own standard cost row
         Dim received = reports.MaterialTypeGroupDocument("", "", 1, 1, 11, 2026, 1, "order by b.DocumentID", cnn)
         Assert.Equal(2, CInt(received.Rows.Cast(Of DataRow).Single()("DocumentID")))
-        Assert.Equal(500D, CDec(received.Rows(0)("TotalDocPrice"))) ' ActualCost=1: the net price
+        Assert.Equal(600D, CDec(received.Rows(0)("TotalDocPrice"))) ' ActualCost=1: the net prices
         Assert.Equal("Ann Lee", received.Rows(0)("ApproveStaff").ToString)
         Assert.Equal("Mill", received.Rows(0)("VendorName").ToString)
         Dim used = reports.MaterialTypeGroupDocument("", "", 1, 3, 11, 2026, 1, "order by b.DocumentID", cnn)
