@@ -159,10 +159,10 @@ Public Class StReports
         objDB.sqlExecute("create temporary table if not exists DummyMaterialStandardCost_For_GroupType (MaterialID int, UnitSmallID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), PRIMARY KEY (MaterialID,UnitSmallID))", objCnn)
         objDB.sqlExecute("insert into DummyMaterialStandardCost_For_GroupType " & selQuantity, objCnn)
 
-        If ProductLevelID > 0 And IsNumeric(ProductLevelID) Then
+        If ProductLevelID > 0 Then
             SearchStr = SearchStr & " AND b.ProductLevelID=" & ProductLevelID.ToString
         End If
-        If LangID > 0 And IsNumeric(LangID) Then
+        If LangID > 0 Then
             SearchStr = SearchStr & " AND a.LangID=" & LangID.ToString
         End If
 
@@ -223,7 +223,7 @@ Public Class StReports
         Dim BeginShopID As String = ShopID.ToString
         Dim ProductLevelTable As DataTable
 
-        If Trim(ListType) <> 0 Then
+        If ListType <> 0 Then
             SearchStr = SearchStr & " AND gp.GroupingID=" & ListType.ToString
         End If
         If ShopID = 0 Then
@@ -356,7 +356,7 @@ Public Class StReports
         Dim BeginShopID As String = ShopID.ToString
         Dim ProductLevelTable As DataTable
 
-        If Trim(ListType) <> 0 Then
+        If ListType <> 0 Then
             SearchStr = SearchStr & " AND gp.GroupingID=" & ListType.ToString
         End If
         If ShopID = 0 Then
