@@ -26,15 +26,12 @@ Public Class StReports
 
     Function ReportProductList(ByVal ListID As String, ByVal objCnn As MySqlConnection) As DataTable
         Dim sqlstr As String = ""
-        Dim tbl As DataTable
         Dim params As New List(Of MySqlParameter)
 
         If Trim(ListID) <> "" Then
             sqlstr = sqlstr & " AND ListID IN (" & ListParams("ListID", ListID, params) & ")"
         End If
-        tbl = objDB.List("select * from Report_Product_List where 0=0 " & sqlstr & " order by Ordering", objCnn, params.ToArray())
-
-        ReportProductList = tbl
+        ReportProductList = objDB.List("select * from Report_Product_List where 0=0 " & sqlstr & " order by Ordering", objCnn, params.ToArray())
     End Function
 
 
@@ -44,7 +41,6 @@ Public Class StReports
         Dim sqlstr, complexSqlStr, tmpSqlStr As String
         Dim SearchMonth As Integer
         Dim EndDate, BeginDate As String
-        Dim returnStr As String
         Dim str As String
         Dim GetMaterialSQLStr As String
         Dim GetMaterialJoinStr As String
@@ -113,8 +109,7 @@ Public Class StReports
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyStockCard", objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMaterialStandardCost_For_Stock", objCnn)
 
-        returnStr = str
-        StockCardReport = returnStr
+        StockCardReport = str
 
     End Function
 
@@ -126,7 +121,7 @@ Public Class StReports
         Dim EndDate, BeginDate As String
         Dim SearchStr As String
         Dim returnTable As DataTable
-        Dim getProductLevel As DataTable = New DataTable()
+        Dim getProductLevel As DataTable
         Dim cProductLevelID As Integer
         Dim selQuantity As String
         Dim params As New List(Of MySqlParameter)
